@@ -235,7 +235,7 @@ Module MMain
                             Dim strXmlFiles As String = "{0}-{1}"
                             strXmlFile = Path.Combine(strCacheFolder, String.Format(strXmlFiles, Id, lang))
 
-                            If Not File.Exists(strXmlFile) Then
+                            If Not File.Exists(strXmlFile & ".e2t") Then
                                 ' A copy in the MP2_TVDB_Cache folder is used before downloading.
                                 If File.Exists(Path.Combine(Einst.MP2_TVDB_Cache, Id, lang & "_full.xml")) Then
                                     File.Copy(Path.Combine(Einst.MP2_TVDB_Cache, Id, lang & "_full.xml"), strXmlFile & ".xml")
@@ -289,7 +289,7 @@ Module MMain
                             Status(String.Format("[{0:P2}] Search: {1} / {2}", (100 / CountAll * CountDone / 100), _cSerie.Titel, _cSerie.Episode))
                             ' The TVDB_Alternate_Search setting only decides how many passes run.
                             ' Inside the loop it is reused as the per-pass flag: False on pass 1
-                            ' and True on pass 2, and it keeps the last pass's value afterwards.
+                            ' and True on pass 2, and it is set back to the setting afterwards.
                             Dim _Maxcount As Integer = 1
                             If Einst.TVDB_Alternate_Search Then _Maxcount = 2
 
@@ -334,6 +334,7 @@ Module MMain
 
                                 If _cSerie.NameTvGuideNew <> "" Then Exit For
                             Next
+                            Einst.TVDB_Alternate_Search = (_Maxcount = 2)
                         End If
                         If _cSerie.NameTvGuideNew <> "" Then
                             Dim _CAttr As New CAttribute
@@ -488,7 +489,7 @@ Module MMain
         ' The build number counts days from the base date in the code. dayVersion is the
         ' zero-based day of that year.
         Dim dateVersion = DateAdd(DateInterval.Day, My.Application.Info.Version.Build, CDate("01-01-2000")).ToShortDateString
-        Dim dayVersion = DateDiff(DateInterval.Day, CDate("01-01-" & CStr(Year(dateVersion))), dateVersion).ToString
+        Dim dayVersion = DateDiff(DateInterval.Day, CDate("01-01-" & CStr(Year(dateVersion))), CDate(dateVersion)).ToString
         If withDate Then
             GetVersion = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & dayVersion & " (" & dateVersion & ")"
         Else
@@ -544,7 +545,7 @@ Module MMain
         Return Regex.IsMatch(strURL, strPattern)
     End Function
 
-    Public Function DsxmlCheck(ds As DataSet, strTable As String, strColumn As String) As Boolean
+    Public Function DsxmlCheck(ds As DataSet, strTable As String, Optional strColumn As String = "") As Boolean
         If IsNothing(ds) Then
             Return False
         ElseIf Not ds.Tables.Contains(strTable) Then

@@ -152,7 +152,7 @@ Module mDatabase
     strDate = strDate.Substring(6, 2) & "." & strDate.Substring(4, 2) & "." & strDate.Substring(0, 4)
     strTime = strTime.Substring(0, 2) & ":" & strTime.Substring(2, 2) & ":" & strTime.Substring(4, 2)
     Dim intOffset As Integer = CInt(strTimeZone.Substring(1, 2)) * 60 + CInt(strTimeZone.Substring(3, 2)) ' convert timezone offset in minutes
-    Dim dtmDate As Date = strDate & " " & strTime
+    Dim dtmDate As Date = Date.ParseExact(strDate & " " & strTime, "dd.MM.yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
     Dim strPrefix As String = strTimeZone.Substring(0, 1)
     Select Case strPrefix
       Case "+"

@@ -23,7 +23,7 @@ Module mTVDB
                     If Value >= BestValue Then BestValue = Value
                 End If
                 If DsxmlCheck(_Dsxml, "Series", "AliasNames") Then
-                    Value = Vergleichen(row("AliasNames").ToString, strFilm)
+                    Value = Math.Max(Value, Vergleichen(row("AliasNames").ToString, strFilm))
                     If Value >= BestValue Then BestValue = Value
                 End If
                 If Value >= 75 Then
