@@ -1,5 +1,3 @@
-Imports System.Xml
-
 ''' <summary>
 ''' A copy of the built program in a folder of its own, since it writes its files beside itself.
 ''' </summary>
