@@ -170,9 +170,12 @@ Module MMain
                 If Not Directory.Exists(strOutPutPath) Then Directory.CreateDirectory(strOutPutPath)
                 System.IO.Compression.ZipFile.ExtractToDirectory(_sCli.InputFile, strOutPutPath)
                 Dim strFilesInDir As String() = Directory.GetFiles(strOutPutPath)
-                ' The archive must hold exactly one file. More than one ends the program.
+                ' The archive must hold exactly one file. More than one, or none, ends the program.
                 If strFilesInDir.Length > 1 Then
                     Status("There are more than one file in ZIP file")
+                    End
+                ElseIf strFilesInDir.Length = 0 Then
+                    Status("There is no file in ZIP file")
                     End
                 Else
                     _sCli.InputFile = Path.Combine(My.Application.Info.DirectoryPath, Path.GetFileName(strFilesInDir(0)))

@@ -148,7 +148,7 @@ Module mDatabase
     ' "20151213100000 +0100"
     Dim strDate As String = FromDateTime.Substring(0, 8)
     Dim strTime As String = FromDateTime.Substring(8, 6)
-    Dim strTimeZone As String = FromDateTime.Substring(15, 5)
+    Dim strTimeZone As String = If(FromDateTime.Length >= 20, FromDateTime.Substring(15, 5), "+0000") ' no timezone means UTC
     strDate = strDate.Substring(6, 2) & "." & strDate.Substring(4, 2) & "." & strDate.Substring(0, 4)
     strTime = strTime.Substring(0, 2) & ":" & strTime.Substring(2, 2) & ":" & strTime.Substring(4, 2)
     Dim intOffset As Integer = CInt(strTimeZone.Substring(1, 2)) * 60 + CInt(strTimeZone.Substring(3, 2)) ' convert timezone offset in minutes
@@ -156,9 +156,9 @@ Module mDatabase
     Dim strPrefix As String = strTimeZone.Substring(0, 1)
     Select Case strPrefix
       Case "+"
-        dtmDate = dtmDate.AddMinutes(intOffset)
-      Case "-"
         dtmDate = dtmDate.AddMinutes(intOffset * -1)
+      Case "-"
+        dtmDate = dtmDate.AddMinutes(intOffset)
     End Select
     Return dtmDate
   End Function

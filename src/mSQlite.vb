@@ -118,17 +118,18 @@ Public Module mSQlite
   End Function
 
   Public Sub dbVacuum(ByVal strFile As String)
-    Dim cnn As New SqliteConnection
-    cnn.ConnectionString = String.Format("Data Source={0};", strFile)
-    cnn.Open()
-    Dim Command As SqliteCommand = cnn.CreateCommand
-    Command.CommandText = "VACUUM"
-    Command.ExecuteNonQuery()
-    Command.Dispose()
-    While cnn.State = ConnectionState.Executing
-      Thread.Sleep(1)
-    End While
-    cnn.Close()
+    Using cnn As New SqliteConnection
+      cnn.ConnectionString = String.Format("Data Source={0};", strFile)
+      cnn.Open()
+      Dim Command As SqliteCommand = cnn.CreateCommand
+      Command.CommandText = "VACUUM"
+      Command.ExecuteNonQuery()
+      Command.Dispose()
+      While cnn.State = ConnectionState.Executing
+        Thread.Sleep(1)
+      End While
+      cnn.Close()
+    End Using
   End Sub
 
   Public Function SQLite_AddFields(ByVal Fieldname As String, ByVal Fieldtype As String, Optional ByVal Infos As String = "") As cSQlite_Fields

@@ -12,7 +12,7 @@ Module mTVDB
         'seriesname
         'language = fr or de or en
 
-        Dim _Dsxml As DataSet = Xml2Ds(WebRequest2(ClsTvdb.GetSeries.Replace("$query$", strFilm) + strLang))
+        Dim _Dsxml As DataSet = Xml2Ds(WebRequest2(ClsTvdb.GetSeries.Replace("$query$", Uri.EscapeDataString(strFilm)) + strLang))
         Dim BestValue As Double = 0
         TVDB_GetID = New List(Of String)
         If DsxmlCheck(_Dsxml, "Series") Then

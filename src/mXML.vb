@@ -65,7 +65,7 @@ Module mXML
             strXml = strXml.Substring(0, strXml.IndexOf("<episodedetails>", StringComparison.Ordinal)) & "<multiepisode>" & vbCrLf & strXml.Substring(strXml.IndexOf("<episodedetails>", StringComparison.Ordinal)) & "</multiepisode>"
         End If
 
-        strXml = strXml.Replace(" & ", " &amp;amp; ")
+        strXml = strXml.Replace(" & ", " &amp; ")
         ' The reader throws on characters XML forbids. Each char is checked alone, so surrogate
         ' pairs are dropped too.
         strXml = RemoveInvalidXmlChars(strXml)

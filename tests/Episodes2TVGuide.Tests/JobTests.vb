@@ -19,6 +19,7 @@ Public Class JobTests
     <Fact>
     Public Sub EnrichesTheGuideInPlaceAndKeepsADatedBackup()
         Dim guide As String = Prog.WriteGuide(FaceToFace)
+        File.WriteAllText(guide, File.ReadAllText(guide).Replace(" +0000", ""))
         Prog.Run("--input:" & guide)
         Dim programme As XElement = ProgramCopy.Programmes(guide).Single()
         Assert.Equal("xmltv_ns", programme.Element("episode-num").Attribute("system").Value)
@@ -103,10 +104,11 @@ Public Class JobTests
         File.WriteAllText(InDir("Episodes2TVGuide.ID.xml"), "<ArrayOfCCacheSerie>" &
                           $"<CCacheSerie><Id>0</Id><NameTvGuide>Old Miss</NameTvGuide><Added>{Now.AddDays(-15):s}</Added></CCacheSerie>" &
                           $"<CCacheSerie><Id>0</Id><NameTvGuide>Recent Miss</NameTvGuide><Added>{Now.AddDays(-13):s}</Added></CCacheSerie></ArrayOfCCacheSerie>")
-        Dim guide As String = Prog.WriteGuide(FaceToFace, "<title>Evening News</title>")
+        Dim guide As String = Prog.WriteGuide(FaceToFace, "<title>Evening News</title>", "<title>News &amp; Weather</title>")
         Prog.Run("--input:" & guide)
+        Assert.Contains(TVDB.Requests(0), Function(r) r.Contains("?seriesname=News%20%26%20Weather&language=en "))
         Dim ids As Dictionary(Of String, String) = XElement.Load(InDir("Episodes2TVGuide.ID.xml")).Elements().ToDictionary(Function(e) e.Element("NameTvGuide").Value, Function(e) e.Element("Id").Value)
-        Assert.Equal(New Dictionary(Of String, String) From {{"Recent Miss", "0"}, {"The Copper Kettle", "70101"}, {"Evening News", "0"}}, ids)
+        Assert.Equal(New Dictionary(Of String, String) From {{"Recent Miss", "0"}, {"The Copper Kettle", "70101"}, {"Evening News", "0"}, {"News & Weather", "0"}}, ids)
         Dim seen As Integer = TVDB.Requests(0).Count
         Prog.Run("--input:" & guide, "--refresh:True")
         Assert.DoesNotContain(TVDB.Requests(seen), Function(r) r.Contains("GetSeries"))
@@ -119,7 +121,7 @@ Public Class JobTests
         File.WriteAllText(Path.Combine(cache, "1-en.e2t"), "")
         File.SetLastWriteTime(Path.Combine(cache, "1-en.e2t"), Now.AddDays(-14))
         Dim mp2 As String = Directory.CreateDirectory(InDir(Path.Combine("mp2", "70101"))).Parent.FullName
-        File.WriteAllText(Path.Combine(mp2, "70101", "en_full.xml"), File.ReadAllText(Path.Combine(ProgramCopy.Bin, "data", "70101", "en.xml")).Replace("A rival cafe", "The local copy's rival cafe"))
+        File.WriteAllText(Path.Combine(mp2, "70101", "en_full.xml"), File.ReadAllText(Path.Combine(ProgramCopy.Bin, "data", "70101", "en.xml")).Replace("A rival cafe", "The local copy's rival cafe & bar"))
         File.WriteAllText(InDir("Episodes2TVGuide.xml"), $"<Settings><MP2_TVDB_Cache>{mp2}</MP2_TVDB_Cache></Settings>")
         Dim guide As String = Prog.WriteGuide(FaceToFace, "<title>Midnight Garage</title><sub-title>Spare Parts</sub-title>")
         Dim seen As Integer = TVDB.Requests(0).Count
@@ -128,7 +130,7 @@ Public Class JobTests
         Assert.Equal({"1-en.e2t", "70101-en.e2t", "70303-en.e2t"}.Select(Function(f) File.Exists(Path.Combine(cache, f))), {False, True, True})
         Assert.Empty(Directory.GetFiles(cache, "*.xml"))
         Dim programmes As List(Of XElement) = ProgramCopy.Programmes(guide)
-        Assert.Equal("The local copy's rival cafe opens across the street.", programmes(0).Element("desc").Value)
+        Assert.Equal("The local copy's rival cafe & bar opens across the street.", programmes(0).Element("desc").Value)
         Assert.Equal("0.1.", programmes(1).Element("episode-num").Value)
     End Sub
 
