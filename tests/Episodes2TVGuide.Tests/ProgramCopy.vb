@@ -3,6 +3,7 @@
 ''' </summary>
 Public Class ProgramCopy
     Public Shared ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
+    ' A day past 12, so that a guide date read month-first does not pass unseen.
     Public Shared ReadOnly Future As New Date(2030, 1, 15, 20, 0, 0)
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "e2t-" & Guid.NewGuid().ToString("N"))
 
