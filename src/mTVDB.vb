@@ -58,13 +58,13 @@ Module mTVDB
         strSerieCacheFile = strSerieCacheFile.Replace("-" + Einst.TVDB_Language + ".", "-" + strLanguage + ".")
         If Not IO.File.Exists(strSerieCacheFile) Then Exit Function
 
-        Dim objCache_TraktTV As New List(Of minimal_TVDB)
-        objCache_TraktTV = DeSerialize(strSerieCacheFile, objCache_TraktTV)
+        Dim objCache_TVDB As New List(Of minimal_TVDB)
+        objCache_TVDB = DeSerialize(strSerieCacheFile, objCache_TVDB)
         Dim Value As Double = 0
         Dim BestValue As Double = 0
         ' Keeps the best score at or above Match_Factor_Percent; ties keep the earlier episode
         ' because the test is strict.
-        For Each C In objCache_TraktTV
+        For Each C In objCache_TVDB
             cSnew.NameTvdb = C.SeriesName
             Value = Vergleichen(serie.Episode, C.EpisodeName)
             If Value >= Einst.Match_Factor_Percent AndAlso Value > BestValue Then
@@ -80,7 +80,7 @@ Module mTVDB
         ' Fallback by the guide's own numbering, only when no title matched.
         If Einst.TVDB_Alternate_Search AndAlso
             serie.NameTvGuideNew = "" AndAlso serie.EpisodeTvGuide <> "" AndAlso serie.EpisodeTvGuide_Type <> "" Then
-            For Each C In objCache_TraktTV
+            For Each C In objCache_TVDB
                 Dim bfound As Boolean = False
                 Select Case serie.EpisodeTvGuide_Type
                     Case "xmltv_ns"
@@ -109,8 +109,8 @@ Module mTVDB
             Next
         End If
 
-        objCache_TraktTV.Clear()
-        objCache_TraktTV = Nothing
+        objCache_TVDB.Clear()
+        objCache_TVDB = Nothing
     End Function
 
     ''' <summary>
@@ -121,17 +121,17 @@ Module mTVDB
         Dim Factor As Double = 0
         Dim IncludedAmount As Integer = 0
         Dim TotalAmount As Integer = 0
-        Dim WithoutRomanNrs As Boolean = True
+        Dim WithoutTrailingNrs As Boolean = True
 
         ' A trailing "(n)" (n from 1 to 99) is cut from string2 unless string1 ends with one, so
         ' "Pilot" matches "Pilot (2)".
         For i = 1 To 99
             If string1.EndsWith($"({i})") Then
-                WithoutRomanNrs = False
+                WithoutTrailingNrs = False
                 Exit For
             End If
         Next
-        If WithoutRomanNrs Then
+        If WithoutTrailingNrs Then
             For i = 1 To 99
                 If string2.EndsWith($"({i})") Then
                     string2 = string2.Substring(0, string2.Length - $"({i})".Length).Trim
