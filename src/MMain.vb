@@ -235,8 +235,7 @@ Module MMain
                         If Not liTvdbLang.Contains("en") Then liTvdbLang.Add("en")
 
                         For Each lang As String In liTvdbLang
-                            Dim strXmlFiles As String = "{0}-{1}"
-                            strXmlFile = Path.Combine(strCacheFolder, String.Format(strXmlFiles, Id, lang))
+                            strXmlFile = Path.Combine(strCacheFolder, String.Format("{0}-{1}", Id, lang))
 
                             If Not File.Exists(strXmlFile & ".e2t") Then
                                 ' A copy in the MP2_TVDB_Cache folder is used before downloading.

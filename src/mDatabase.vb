@@ -164,7 +164,7 @@ Module mDatabase
   End Function
 
   Private Function GetUNIX_DateTime(ByVal FromDateTime As DateTime) As Integer
-    Dim intUnixDateTime As Integer = Math.Abs(FromDateTime.Subtract("#1/1/1970#").TotalSeconds)
+    Dim intUnixDateTime As Integer = Math.Abs(FromDateTime.Subtract(#1/1/1970#).TotalSeconds)
     Return intUnixDateTime
   End Function
 

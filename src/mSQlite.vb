@@ -9,9 +9,7 @@ Public Module mSQlite
   Public Sub dbExtractDLL()
     Dim strDLL As String = Path.Combine(My.Application.Info.DirectoryPath, "sqlite3.dll.zip")
     If Environment.Is64BitProcess Then
-      If Environment.Is64BitProcess = True Then
-        My.Computer.FileSystem.WriteAllBytes(strDLL, My.Resources.sqlite3_dll_x64, False)
-      End If
+      My.Computer.FileSystem.WriteAllBytes(strDLL, My.Resources.sqlite3_dll_x64, False)
     Else
       My.Computer.FileSystem.WriteAllBytes(strDLL, My.Resources.sqlite3_dll_x86, False)
     End If
