@@ -22,8 +22,7 @@ Class cNewValues
     End Property
 End Class
 ''' <summary>
-''' An attribute name and its value; Friend, so unlike cNewValues it is only visible inside this
-''' assembly.
+''' An attribute name and its value.
 ''' </summary>
 Friend Class CAttribute
     Private _AttributeName As String
